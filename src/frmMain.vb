@@ -76,7 +76,7 @@ Public Class frmMain
             Dim info_current_str As String = Mid(Version, 1, 5)
             Dim info_new_str As String = stream_reader.ReadLine
             ShowUpdateStatus(Msg_LookUpComplete)
-            If CType(info_current_str.Trim("."c), Integer) < CType(info_new_str.Trim("."c), Integer) Then 'Compares the installed and the current version
+            If CType(info_current_str.Replace(".", ""), Integer) < CType(info_new_str.Replace(".", ""), Integer) Then 'Compares the installed and the current version
                 AppActivate("Auto Updater")
                 cmd_update_now.Text = "Update"
                 cmd_update_now.DialogResult = DialogResult.OK
@@ -110,7 +110,7 @@ Public Class frmMain
                 cmd_update_now.Enabled = False
                 ProcName = Path.GetFileNameWithoutExtension(Exec_File) 'The ProcName is a variable to hold the name of the process
                 procList = GetProcessesByName(ProcName)
-                Me.Hide()
+                Me.Invoke(New MethodInvoker(AddressOf Me.Hide))
                 MsgBox(Msg_Restart.Replace("%s", AppName), MsgBoxStyle.Information)
                 'If the program is running then close it
                 If procList.Length > 0 Then
