@@ -44,7 +44,7 @@ Public Module Module1
             Next
 
             Directory.Delete(Temp_Update_Dir, True)
-            If Ask_Run_Exec_File = 1 Then If MsgBox("Run '" + Path.GetFileName(Exec_File) + "'?", 4 + 32) = vbNo Then Exit Sub
+            If Ask_Run_Exec_File = 1 Then If MsgBox("Run '" + Path.GetFileName(Exec_File) + "'?", 4 + 32) = vbNo Then End
             Process.Start(Exec_File)
             End
         Catch ex As Exception
