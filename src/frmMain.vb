@@ -76,7 +76,7 @@ Public Class frmMain
             Dim info_current_str As String = Mid(Version, 1, 5)
             Dim info_new_str As String = stream_reader.ReadLine
             ShowUpdateStatus(Msg_LookUpComplete)
-            If CType(info_current_str.Replace(".", ""), Integer) < CType(info_new_str.Replace(".", ""), Integer) Then 'Compares the installed and the current version
+            If New System.Version(info_current_str.Trim("."c)) < New System.Version(info_new_str.Trim("."c)) Then 'Compares the installed and the current version
                 AppActivate("Auto Updater")
                 cmd_update_now.Text = "Update"
                 cmd_update_now.DialogResult = DialogResult.OK

@@ -81,6 +81,9 @@ Public Class UpdateTests
         Using app As New AppFolder("1.0.1"), run As New UpdaterRun(app.CommandLine(silent:=1))
             Assert.Equal(Offer, run.ScreenShows(Offer))
         End Using
+        Using app As New AppFolder("1.1"), run As New UpdaterRun(app.CommandLine(silent:=1))
+            Assert.Equal("Current Version: 1.1", run.ScreenShows("Current Version: 1.1"))
+        End Using
     End Sub
 
     <Fact>
