@@ -66,7 +66,7 @@ Public Class frmMain
         App_Dir2 = Path.GetFileName(Application.ExecutablePath)
         Try
             panel_update.Tag = Me.Icon
-            cmd_update_now.Text = "Cancel"
+            Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Cancel"))
             cmd_update_now.DialogResult = DialogResult.Cancel
             'Connect
             ShowUpdateStatus(Msg_Connecting)
@@ -78,17 +78,17 @@ Public Class frmMain
             ShowUpdateStatus(Msg_LookUpComplete)
             If New System.Version(info_current_str.Trim("."c)) < New System.Version(info_new_str.Trim("."c)) Then 'Compares the installed and the current version
                 AppActivate("Auto Updater")
-                cmd_update_now.Text = "Update"
+                Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Update"))
                 cmd_update_now.DialogResult = DialogResult.OK
                 Silent_Update = False
                 panel_update.Tag = SystemIcons.Question
                 ShowUpdateStatus(Msg_Old + vbCrLf & "Installed Version: " & info_current_str & vbCrLf & "Current Version: " & info_new_str & vbCrLf & stream_reader.ReadLine + vbCrLf + Msg_UpdateNow) 'Get the information from the URL then shows it
-                Me.Opacity = 1
+                Me.Invoke(New MethodInvoker(Sub() Me.Opacity = 1))
                 upt.Suspend()
                 panel_update.Tag = Me.Icon
                 ShowUpdateStatus(Msg_Downloading)
                 cmd_update_now.DialogResult = DialogResult.Cancel
-                cmd_update_now.Text = "Cancel"
+                Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Cancel"))
                 'Continue
                 'Download
                 Directory.CreateDirectory(Temp_Update_Dir2)
@@ -107,7 +107,7 @@ Public Class frmMain
                 Next
                 panel_update.Tag = SystemIcons.Information
                 ShowUpdateStatus(Msg_Complete)
-                cmd_update_now.Enabled = False
+                Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Enabled = False))
                 ProcName = Path.GetFileNameWithoutExtension(Exec_File) 'The ProcName is a variable to hold the name of the process
                 procList = GetProcessesByName(ProcName)
                 Me.Invoke(New MethodInvoker(AddressOf Me.Hide))
@@ -121,11 +121,11 @@ Public Class frmMain
                 UpdateFiles()
             Else
                 If Silent_Update = False Then
-                    Opacity = 1
+                    Me.Invoke(New MethodInvoker(Sub() Opacity = 1))
                     panel_update.Tag = SystemIcons.Information
                     ShowUpdateStatus(Msg_UpToDate)
                     cmd_update_now.DialogResult = DialogResult.Abort
-                    cmd_update_now.Text = "Close"
+                    Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Close"))
                     upt.Suspend()
                 Else
                     End
@@ -133,7 +133,7 @@ Public Class frmMain
             End If
         Catch ex As Exception 'Error if Update cannot Be proccesed
             If Silent_Update Then End
-            cmd_update_now.Text = "Close"
+            Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Close"))
             cmd_update_now.DialogResult = DialogResult.Abort
             panel_update.Tag = SystemIcons.Warning
             ShowUpdateStatus(Msg_Error + vbCrLf + ex.Message)
@@ -161,6 +161,7 @@ Public Class frmMain
     End Sub
 
     Public Sub ShowUpdateStatus(ByVal Text As String)
+        If InvokeRequired Then Me.Invoke(New Action(Of String)(AddressOf ShowUpdateStatus), Text) : Return
         If Text = "" = False Then Text = Text.Replace("%s", AppName) 'Insert the application name
         panel_update.Visible = Text = "" = False
         UpdateAction = Text
