@@ -67,10 +67,13 @@ Public Module Module1
             Dim sF As SizeF = g.MeasureString(text, frm.Font, w - leftPos - 10)
             Dim rectF1 As New RectangleF(leftPos, h / 2 - sF.Height / 2, w - leftPos - 10, h - 20)
 
-            g.DrawString(str, New Font(frm.Font, FontStyle.Regular), New SolidBrush(Color.FromArgb(50, 50, 50)), rectF1, textLayout)
-            DrawRoundRect(g, New Pen(Color.FromArgb(190, 190, 190)), 0, 0, frm.ClientRectangle.Right - 1, frm.ClientRectangle.Bottom - 1, 8)
+            Dim textFont As New Font(frm.Font, FontStyle.Regular), textBrush As New SolidBrush(Color.FromArgb(50, 50, 50)), borderPen As New Pen(Color.FromArgb(190, 190, 190))
+            g.DrawString(str, textFont, textBrush, rectF1, textLayout)
+            DrawRoundRect(g, borderPen, 0, 0, frm.ClientRectangle.Right - 1, frm.ClientRectangle.Bottom - 1, 8)
+            textFont.Dispose() : textBrush.Dispose() : borderPen.Dispose() : textLayout.Dispose()
         Else
             frm.BackColor = Color.Transparent
+            textLayout.Dispose()
             Return
         End If
     End Sub
@@ -98,8 +101,10 @@ Public Module Module1
         Dim Rect As New Rectangle(0, 0, w, h)
         Dim myLGB As New System.Drawing.Drawing2D.LinearGradientBrush(Rect, Color.White, Color.FromArgb(234, 238, 255), System.Drawing.Drawing2D.LinearGradientMode.ForwardDiagonal)
         g.FillRectangle(myLGB, frm.ClientRectangle)
-        g.DrawString(Text, frm.Font, New SolidBrush(Color.FromArgb(64, 64, 64)), 10, 10)
+        Dim textBrush As New SolidBrush(Color.FromArgb(64, 64, 64))
+        g.DrawString(Text, frm.Font, textBrush, 10, 10)
         myLGB.Dispose()
+        textBrush.Dispose()
     End Sub
   
 End Module

@@ -83,6 +83,7 @@ Public Class frmMain
                 Silent_Update = False
                 panel_update.Tag = SystemIcons.Question
                 ShowUpdateStatus(Msg_Old + vbCrLf & "Installed Version: " & info_current_str & vbCrLf & "Current Version: " & info_new_str & vbCrLf & stream_reader.ReadLine + vbCrLf + Msg_UpdateNow) 'Get the information from the URL then shows it
+                stream_reader.Close()
                 Me.Invoke(New MethodInvoker(Sub() Me.Opacity = 1))
                 upt.Suspend()
                 panel_update.Tag = Me.Icon
@@ -120,6 +121,7 @@ Public Class frmMain
                 End If
                 UpdateFiles()
             Else
+                stream_reader.Close()
                 If Silent_Update = False Then
                     Me.Invoke(New MethodInvoker(Sub() Opacity = 1))
                     panel_update.Tag = SystemIcons.Information
@@ -142,6 +144,7 @@ Public Class frmMain
                 ShowUpdateStatus(Msg_Abort)
             End If
         Finally 'Delete the temporary dirctorey again
+            WC.Dispose()
             If Directory.Exists(Temp_Update_Dir2) Then Directory.Delete(Temp_Update_Dir2, True)
         End Try
     End Sub
