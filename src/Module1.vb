@@ -95,7 +95,7 @@ Public Module Module1
         rr.Dispose()
     End Sub
 
-    Public Sub DrawPanelBackground(ByVal frm As Form, ByVal g As Graphics, ByVal Text As String)
+    Public Sub DrawFormBackground(ByVal frm As Form, ByVal g As Graphics, ByVal Text As String)
         Dim w As Integer = frm.ClientRectangle.Width
         Dim h As Integer = frm.ClientRectangle.Height
         Dim Rect As New Rectangle(0, 0, w, h)

@@ -1,4 +1,3 @@
-Imports System.Runtime.CompilerServices
 Imports System.Net
 Imports System.Windows.Forms
 Imports System.IO
@@ -56,14 +55,14 @@ Public Class frmMain
         Dim URI As String
         Dim URI_FILE As String
         Dim File_URI As String
-        Dim App_Dir2 As String
+        Dim Updater_File As String
         Dim ProcName As String
         Dim procList() As System.Diagnostics.Process
         URI = URL_Root + URL_INFO
         URI_FILE = URL_Root + URL_Update_Dir
         Temp_Update_Dir2 = Temp_Update_Dir 'The variable Temp_Update_Dir2 is for when the program fell into the finally then it can delete the temporary directory 
         DirectoryFiles = Directory.GetFiles(App_Dir)
-        App_Dir2 = Path.GetFileName(Application.ExecutablePath)
+        Updater_File = Path.GetFileName(Application.ExecutablePath)
         Try
             panel_update.Tag = Me.Icon
             Me.Invoke(New MethodInvoker(Sub() cmd_update_now.Text = "Cancel"))
@@ -98,7 +97,7 @@ Public Class frmMain
                     File_URI = URI_FILE & UpdateFilename
                     ShowUpdateStatus("Downloading '" + UpdateFilename + "'...")
                     Try
-                        If UpdateFilename.ToLower <> App_Dir2.ToLower Then 'Main Updater file cannot be downloaded
+                        If UpdateFilename.ToLower <> Updater_File.ToLower Then 'Main Updater file cannot be downloaded
                             WC.DownloadFile(File_URI, Temp_Update_Dir2 + UpdateFilename) 'Downloads
                         End If
                     Catch ex As Exception
@@ -172,10 +171,10 @@ Public Class frmMain
     End Sub
 
     Private Sub frmMain_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
-        DrawPanelBackground(Me, e.Graphics, "")
+        DrawFormBackground(Me, e.Graphics, "")
     End Sub
 
-    Private Sub Panel1_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panel_update.Paint
+    Private Sub panel_update_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles panel_update.Paint
         DrawUpdateStatus(panel_update, e.Graphics, UpdateAction)
     End Sub
 
