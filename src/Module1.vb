@@ -44,11 +44,11 @@ Public Module Module1
             Next
 
             Directory.Delete(Temp_Update_Dir, True)
-            If Ask_Run_Exec_File = 1 Then If MsgBox("Run '" + Path.GetFileName(Exec_File) + "'?", 4 + 32) = vbNo Then End
+            If Ask_Run_Exec_File = 1 Then If MsgBox("Run '" + Path.GetFileName(Exec_File) + "'?", MsgBoxStyle.YesNo + MsgBoxStyle.Question) = vbNo Then End
             Process.Start(Exec_File)
             End
         Catch ex As Exception
-            MsgBox(ex.Message, 16)
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
 

@@ -15,7 +15,7 @@ Public Class frmMain
         Dim cmd_args As String() = cmd.Split("*"c)
 
         If cmd_args.Length <= 1 Then
-            MsgBox("Can not be run seperately!", 48)
+            MsgBox("Can not be run seperately!", MsgBoxStyle.Exclamation)
             End
         End If
 
@@ -35,7 +35,7 @@ Public Class frmMain
             Ask_Run_Exec_File = CType(cmd_args(9), Integer)
             Run_SILENT = CType(cmd_args(10), Integer)
         Catch ex As Exception
-            MsgBox("Wrong Parameters!", 16)
+            MsgBox("Wrong Parameters!", MsgBoxStyle.Critical)
             End
         End Try
 
@@ -138,7 +138,7 @@ Public Class frmMain
             cmd_update_now.DialogResult = DialogResult.Abort
             panel_update.Tag = SystemIcons.Warning
             ShowUpdateStatus(Msg_Error + vbCrLf + ex.Message)
-            If upt.ThreadState = 128 Then
+            If upt.ThreadState = ThreadState.AbortRequested Then
                 panel_update.Tag = SystemIcons.Exclamation
                 ShowUpdateStatus(Msg_Abort)
             End If
@@ -152,7 +152,7 @@ Public Class frmMain
         Silent_Update = SilentUpdate
         upt = New Thread(AddressOf Check_Update)
         If Not Silent_Update Then
-            If MsgBox(Msg_CheckNow, 4 + 32) = MsgBoxResult.Yes Then
+            If MsgBox(Msg_CheckNow, MsgBoxStyle.YesNo + MsgBoxStyle.Question) = MsgBoxResult.Yes Then
                 upt.Start()
             Else
                 End
