@@ -57,18 +57,17 @@ Public Module Module1
         Dim w As Integer = frm.ClientRectangle.Width
         Dim h As Integer = frm.ClientRectangle.Height
 
-        Dim str As String = text
         Dim leftPos As Integer = frm.ClientRectangle.Left + 10
 
         Dim textLayout As New StringFormat
-        If str = "" = False Then
+        If text = "" = False Then
             If frm.Tag Is Nothing = False Then g.DrawIcon(CType(frm.Tag, Icon), 14, h / 2 - 16) : leftPos += 48
 
             Dim sF As SizeF = g.MeasureString(text, frm.Font, w - leftPos - 10)
             Dim rectF1 As New RectangleF(leftPos, h / 2 - sF.Height / 2, w - leftPos - 10, h - 20)
 
             Dim textFont As New Font(frm.Font, FontStyle.Regular), textBrush As New SolidBrush(Color.FromArgb(50, 50, 50)), borderPen As New Pen(Color.FromArgb(190, 190, 190))
-            g.DrawString(str, textFont, textBrush, rectF1, textLayout)
+            g.DrawString(text, textFont, textBrush, rectF1, textLayout)
             DrawRoundRect(g, borderPen, 0, 0, frm.ClientRectangle.Right - 1, frm.ClientRectangle.Bottom - 1, 8)
             textFont.Dispose() : textBrush.Dispose() : borderPen.Dispose() : textLayout.Dispose()
         Else
